@@ -72,7 +72,7 @@ Partial Class streaming_a_play
     End Sub
     Protected Sub composeJSONPlaylist()
         Dim playJS As String = ""
-        If playID = -1 Then Exit Sub
+        If playID = -1 OrElse scanCount = 0 Then Exit Sub
 
         For i = 0 To UBound(musicFileList)
             playJS &= "{ title:""" & _
@@ -102,7 +102,7 @@ Partial Class streaming_a_play
     End Function
 
     Private Sub loadBaseInfo()
-        xmlDoc.Load(Page.MapPath("\config\music.xml"))
+        xmlDoc.Load(Page.MapPath("/config/music.xml"))
         ' This is the last valid index: 10 music nodes give 9.
         counter = xmlDoc.SelectSingleNode("MusicList").SelectNodes("music").Count - 1
 
