@@ -42,9 +42,9 @@ Public Class Site
             Threading.Thread.Sleep(1000)
             Try
                 If Client.GetAsync("play.aspx").Result.IsSuccessStatusCode Then Exit Do
-            Catch ex As AggregateException When Date.Now < deadline
+            Catch ex As AggregateException
             End Try
-        Loop
+        Loop Until Date.Now > deadline
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
