@@ -76,7 +76,7 @@ Partial Class streaming_a_play
 
         For i = 0 To UBound(musicFileList)
             playJS &= "{ title:""" & _
-                     System.IO.Path.GetFileNameWithoutExtension(musicFileList(i)) & """,mp3:""../../access_res_music/" & path.Replace("\", "/") & "/" & musicFileList(i) & """,}"
+                     System.IO.Path.GetFileNameWithoutExtension(musicFileList(i)) & """,mp3:""../../access_res_music/" & path.Replace("\", "/") & "/" & musicFileList(i).Replace("\", "/") & """,}"
             If i <> UBound(musicFileList) Then playJS &= ","
         Next
         Response.Write(playJS)
@@ -87,8 +87,8 @@ Partial Class streaming_a_play
         ' them must carry it.
         For Each foundFile As String In My.Computer.FileSystem.GetFiles(scanDir & scanPath & "\", _
                                                                         Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "*.*")
-            ' Only the bare name is kept, even for files found in subfolders.
-            tmp = My.Computer.FileSystem.GetName(foundFile)
+            ' The path below the scanned folder is kept, so files in subfolders keep their folder.
+            tmp = foundFile.Substring(Len(My.Computer.FileSystem.GetDirectoryInfo(scanDir & scanPath & "\").FullName))
             If System.Text.RegularExpressions.Regex.IsMatch(tmp, ".mp3$|.m4a$|.ogg$|.wav$|.flac$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                 If scanCount > 0 Then
                     ReDim Preserve musicFileList(UBound(musicFileList) + 1)
@@ -135,7 +135,7 @@ Partial Class streaming_a_play
             previousAlbum = previousAlbum.Replace("__Link", "play.aspx?playlist=" & CStr(playID - 1)).Replace("__Desc", _
         shortString(xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID - 1).SelectSingleNode("desc").InnerText)).Replace("__AlbumName", _
         xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID - 1).SelectSingleNode("title").InnerText).Replace("__ImgPath", _
-        "../../access_res_music/" & xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID - 1).SelectSingleNode("path").InnerText.Replace("\", "/") & "/" & xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID - 1).SelectSingleNode("cover").InnerText)
+        "../../access_res_music/" & xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID - 1).SelectSingleNode("path").InnerText.Replace("\", "/") & "/" & xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID - 1).SelectSingleNode("cover").InnerText.Replace("\", "/"))
         End If
         'next
         If playID + 1 > counter Then
@@ -144,7 +144,7 @@ Partial Class streaming_a_play
             nextAlbum = nextAlbum.Replace("__Link", "play.aspx?playlist=" & CStr(playID + 1)).Replace("__Desc", _
         shortString(xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID + 1).SelectSingleNode("desc").InnerText)).Replace("__AlbumName", _
         xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID + 1).SelectSingleNode("title").InnerText).Replace("__ImgPath", _
-        "../../access_res_music/" & xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID + 1).SelectSingleNode("path").InnerText.Replace("\", "/") & "/" & xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID + 1).SelectSingleNode("cover").InnerText)
+        "../../access_res_music/" & xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID + 1).SelectSingleNode("path").InnerText.Replace("\", "/") & "/" & xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID + 1).SelectSingleNode("cover").InnerText.Replace("\", "/"))
         End If
     End Sub
 

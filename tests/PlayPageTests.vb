@@ -26,7 +26,7 @@ Public Class Site
                      </MusicList>
         albums.Save(Path.Combine(Dir, "config", "music.xml"))
         For Each name In {"one/front.jpg", "one/disc.flac", "one/mp3/disc.mp3", "two/cover.jpg", "two/one.mp3", "two/two.m4a",
-                          "two/three.ogg", "two/four.wav", "two/FIVE.FLAC", "two/notes.txt", "three/c.jpg", "three/readme.txt"}
+                          "two/three.ogg", "two/four.wav", "two/FIVE.FLAC", "two/disc2/six.mp3", "two/notes.txt", "three/c.jpg", "three/readme.txt"}
             Dim file = Path.Combine(Dir, "access_res_music", name)
             Directory.CreateDirectory(Path.GetDirectoryName(file))
             IO.File.WriteAllText(file, "")
@@ -93,10 +93,11 @@ Public Class PlayPageTests
     <Fact>
     Public Sub PlaylistHoldsExactlyTheAudioFiles()
         Dim html = Page("?playlist=1")
-        Dim expected = {"one=one.mp3", "two=two.m4a", "three=three.ogg", "four=four.wav", "FIVE=FIVE.FLAC"}.
+        Dim expected = {"one=one.mp3", "two=two.m4a", "three=three.ogg", "four=four.wav", "FIVE=FIVE.FLAC", "six=disc2/six.mp3"}.
             Select(Function(t) t.Replace("=", "=../../access_res_music/two/")).ToHashSet()
         Assert.Equal(expected, Tracks(html))
         AssertLoads("../../access_res_music/two/FIVE.FLAC")
+        AssertLoads("../../access_res_music/two/disc2/six.mp3")
         AssertLoads("../../access_res_music/two/cover.jpg")
     End Sub
 
