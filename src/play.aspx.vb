@@ -83,12 +83,13 @@ Partial Class streaming_a_play
     End Sub
     Private Function getListResult(ByVal scanPath As String) As String
         Dim res As String = ""
+        Dim scanRoot As String = My.Computer.FileSystem.GetDirectoryInfo(scanDir & scanPath & "\").FullName
         ' The config value and the album path are joined with no separator between them, so one of
         ' them must carry it.
         For Each foundFile As String In My.Computer.FileSystem.GetFiles(scanDir & scanPath & "\", _
                                                                         Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "*.*")
             ' The path below the scanned folder is kept, so files in subfolders keep their folder.
-            tmp = foundFile.Substring(Len(My.Computer.FileSystem.GetDirectoryInfo(scanDir & scanPath & "\").FullName))
+            tmp = foundFile.Substring(Len(scanRoot))
             If System.Text.RegularExpressions.Regex.IsMatch(tmp, ".mp3$|.m4a$|.ogg$|.wav$|.flac$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                 If scanCount > 0 Then
                     ReDim Preserve musicFileList(UBound(musicFileList) + 1)
