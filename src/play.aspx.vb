@@ -98,6 +98,7 @@ Partial Class streaming_a_play
                 scanCount = scanCount + 1
             End If
         Next
+        Array.Sort(musicFileList)
         ' Always returns an empty string; the results live in musicFileList and scanCount.
         Return res
     End Function

@@ -69,9 +69,9 @@ Public Class PlayPageTests
         Return response.Content.ReadAsStringAsync().Result
     End Function
 
-    Private Shared Function Tracks(html As String) As HashSet(Of String)
+    Private Shared Function Tracks(html As String) As List(Of String)
         Dim list = Regex.Match(html, "var playlist = \[(.*)\];").Groups(1).Value
-        Return Regex.Matches(list, "\{ title:""([^""]*)"",mp3:""([^""]*)"",\}").Select(Function(m) m.Groups(1).Value & "=" & m.Groups(2).Value).ToHashSet()
+        Return Regex.Matches(list, "\{ title:""([^""]*)"",mp3:""([^""]*)"",\}").Select(Function(m) m.Groups(1).Value & "=" & m.Groups(2).Value).ToList()
     End Function
 
     Private Sub AssertLoads(url As String)
@@ -93,8 +93,8 @@ Public Class PlayPageTests
     <Fact>
     Public Sub PlaylistHoldsExactlyTheAudioFiles()
         Dim html = Page("?playlist=1")
-        Dim expected = {"one=one.mp3", "two=two.m4a", "three=three.ogg", "four=four.wav", "FIVE=FIVE.FLAC", "six=disc2/six.mp3"}.
-            Select(Function(t) t.Replace("=", "=../../access_res_music/two/")).ToHashSet()
+        Dim expected = {"six=disc2/six.mp3", "FIVE=FIVE.FLAC", "four=four.wav", "one=one.mp3", "three=three.ogg", "two=two.m4a"}.
+            Select(Function(t) t.Replace("=", "=../../access_res_music/two/")).ToList()
         Assert.Equal(expected, Tracks(html))
         AssertLoads("../../access_res_music/two/FIVE.FLAC")
         AssertLoads("../../access_res_music/two/disc2/six.mp3")
@@ -115,7 +115,7 @@ Public Class PlayPageTests
     <Fact>
     Public Sub Mp3SubfolderIsPlayedWithNotice()
         Dim html = Page("?playlist=0")
-        Assert.Equal({"disc=../../access_res_music/one/mp3/disc.mp3"}.ToHashSet(), Tracks(html))
+        Assert.Equal({"disc=../../access_res_music/one/mp3/disc.mp3"}, Tracks(html))
         Assert.Contains("style=""display:block""", html)
         Assert.Contains("&dls=ny""", html)
     End Sub
