@@ -82,7 +82,6 @@ Partial Class streaming_a_play
         Response.Write(playJS)
     End Sub
     Private Function getListResult(ByVal scanPath As String) As String
-        Dim res As String = ""
         Dim scanRoot As String = My.Computer.FileSystem.GetDirectoryInfo(scanDir & scanPath & "\").FullName
         ' The config value and the album path are joined with no separator between them, so one of
         ' them must carry it.
@@ -100,7 +99,7 @@ Partial Class streaming_a_play
         Next
         Array.Sort(musicFileList)
         ' Always returns an empty string; the results live in musicFileList and scanCount.
-        Return res
+        Return ""
     End Function
 
     Private Sub loadBaseInfo()
