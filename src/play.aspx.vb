@@ -43,7 +43,7 @@ Partial Class streaming_a_play
                                     "<a href=""__Link"">" & vbCrLf & _
                                     "<img class=""img-full"" src=""__ImgPath"" alt=""..."" /></a></div>" & vbCrLf
 
-    Private tmp As String
+    Private relativePath As String
     Public scanCount As Integer
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -88,12 +88,12 @@ Partial Class streaming_a_play
         For Each foundFile As String In My.Computer.FileSystem.GetFiles(scanDir & scanPath & "\", _
                                                                         Microsoft.VisualBasic.FileIO.SearchOption.SearchAllSubDirectories, "*.*")
             ' The path below the scanned folder is kept, so files in subfolders keep their folder.
-            tmp = foundFile.Substring(Len(scanRoot))
-            If System.Text.RegularExpressions.Regex.IsMatch(tmp, ".mp3$|.m4a$|.ogg$|.wav$|.flac$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+            relativePath = foundFile.Substring(Len(scanRoot))
+            If System.Text.RegularExpressions.Regex.IsMatch(relativePath, ".mp3$|.m4a$|.ogg$|.wav$|.flac$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                 If scanCount > 0 Then
                     ReDim Preserve musicFileList(UBound(musicFileList) + 1)
                 End If
-                musicFileList(UBound(musicFileList)) = tmp
+                musicFileList(UBound(musicFileList)) = relativePath
                 scanCount = scanCount + 1
             End If
         Next
