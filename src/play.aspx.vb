@@ -15,7 +15,7 @@ Partial Class streaming_a_play
     Public coverImg As String
     Public convertFlag As String = "style=""display:none"""
     Public downloadPath As String = ""
-    Private counter As Integer
+    Private lastIndex As Integer
 
     Private imgName As String = ""
     ''' <summary>
@@ -57,7 +57,7 @@ Partial Class streaming_a_play
             playID = CInt(Int(Request.QueryString("playlist").ToString))
 
             ' Order matters: loadBaseInfo sets path, possibly with "\mp3" appended, before the
-            ' scan, and sets counter before navigateItem uses it.
+            ' scan, and sets lastIndex before navigateItem uses it.
             loadBaseInfo()
             getListResult(path)
             navigateItem()
@@ -105,7 +105,7 @@ Partial Class streaming_a_play
     Private Sub loadBaseInfo()
         xmlDoc.Load(Page.MapPath("/config/music.xml"))
         ' This is the last valid index: 10 music nodes give 9.
-        counter = xmlDoc.SelectSingleNode("MusicList").SelectNodes("music").Count - 1
+        lastIndex = xmlDoc.SelectSingleNode("MusicList").SelectNodes("music").Count - 1
 
         cdName = xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID).SelectSingleNode("title").InnerText
         release = xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID).SelectSingleNode("release").InnerText
@@ -139,7 +139,7 @@ Partial Class streaming_a_play
         "../../access_res_music/" & xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID - 1).SelectSingleNode("path").InnerText.Replace("\", "/") & "/" & xmlDoc.SelectSingleNode("MusicList").SelectNodes("music")(playID - 1).SelectSingleNode("cover").InnerText.Replace("\", "/"))
         End If
         'next
-        If playID + 1 > counter Then
+        If playID + 1 > lastIndex Then
             nextAlbum = ""
         Else
             nextAlbum = nextAlbum.Replace("__Link", "play.aspx?playlist=" & CStr(playID + 1)).Replace("__Desc", _
